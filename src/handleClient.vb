@@ -540,13 +540,13 @@ Public Class handleClient
             End If
 
             ReplyAddress = ""
-            iLoop = InStr(AvaTaxReplyStr, "validatedAddresses", 1)
+            iLoop = InStr(AvaTaxReplyStr, "validatedAddresses", vbTextCompare)
             If iLoop > 0 Then
                 RequestString = Mid(AvaTaxReplyStr, iLoop, Len(AvaTaxReplyStr))
-                iLoop = InStr(RequestString, "[", 1)
+                iLoop = InStr(RequestString, "[", vbTextCompare)
                 If iLoop > 0 Then
                     RequestString = Mid(RequestString, iLoop + 1, Len(RequestString))
-                    iLoop = InStr(RequestString, "]", 1)
+                    iLoop = InStr(RequestString, "]", vbTextCompare)
                     If iLoop > 0 Then
                         ReplyAddress = Mid(RequestString, 1, iLoop - 1)
                     End If
