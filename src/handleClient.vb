@@ -627,8 +627,8 @@ Public Class handleClient
         ws.Open("GET", ServerURL, False, "", "")
         ws.setRequestHeader("Accept", "application/json")
         ws.setRequestHeader("Authorization", "Basic " + AuthenticateKey)
-        ws.setRequestHeader("App Name", "Sample Accounting")
-        ws.setRequestHeader("App Version", "7.6")
+        ws.setRequestHeader("App-Name", "Sample Accounting")
+        ws.setRequestHeader("App-Version", "7.6")
         ws.setRequestHeader("Adapter-Name", "YOUR_AVALARA_ADAPTER_ID")
         ws.setRequestHeader("X-Avalara-Client", "YOUR_AVALARA_ADAPTER_ID; Sample Accounting; 7.63")
 
