@@ -57,7 +57,7 @@ Public Module GatewayServer
 
     Private Function Rate(ByVal State As String) As Decimal
         Dim StateRate As Decimal = 0D
-        StateRates.TryGetValue(State.Trim().ToUpperInvariant(), StateRate)
+        StateRates.TryGetValue(Normalised(State), StateRate)
         Return StateRate
     End Function
 
