@@ -633,10 +633,14 @@ Public Class handleClient
         ws.setRequestHeader("X-Avalara-Client", "YOUR_AVALARA_ADAPTER_ID; Sample Accounting; 7.63")
 
         ResponseStr = ""
-        ws.send(ResponseStr)
+        Try
+            ws.send(ResponseStr)
 
-        ReplyStatus = ws.status
-        AvaTaxReplyStr = ws.responseText
+            ReplyStatus = ws.status
+            AvaTaxReplyStr = ws.responseText
+        Catch ex As Exception
+            ReplyStatus = "0"
+        End Try
 
         ws = Nothing
 
@@ -868,6 +872,7 @@ Public Class handleClient
         Dim ReplyStr As String
 
         MessageQty = DPGetResult(MessageStr, 2)
+        If Val(MessageQty) = 0 Then MessageQty = "1.00"
         MessageAmount = DPGetResult(MessageStr, 3)
         TaxCode = DPGetResult(MessageStr, 4)
         ProductID = DPGetResult(MessageStr, 5)
@@ -1242,6 +1247,7 @@ Public Class handleClient
                 WriteLog(MessageStr, ReplyStr)
             End If
         Catch ex As Exception
+            ReplyStr = "-1~False~"
         End Try
 
         Return ReplyStr

@@ -12,6 +12,7 @@ Public Class AvaTaxTests
     Public Sub PingAnswersWhetherTheCompanyHasCredentials()
         Assert.StartsWith("0~200~", GatewayFixture.Send(New handleClient, "COMP~PING~"))
         Assert.StartsWith("-1~401~", GatewayFixture.Send(New handleClient, "SHOP~PING~"))
+        Assert.Equal("-1~0~", GatewayFixture.SendUnreachable("COMP~PING~"))
     End Sub
 
     ' Ships from FL (6%) to NY (4%).

@@ -19,6 +19,17 @@ Public Class GatewayFixture
         Return Mid(Session.ProcessClient("1" + Body.Length.ToString("D4") + Body, LogStatus, False), 6)
     End Function
 
+    ' Sends the body while the gateway can't be reached: nothing listens on port 1.
+    Public Shared Function SendUnreachable(ByVal Body As String) As String
+        Dim GatewayURL As String = Environment.GetEnvironmentVariable("GATEWAY_URL")
+        Environment.SetEnvironmentVariable("GATEWAY_URL", "http://127.0.0.1:1")
+        Try
+            Return Send(New handleClient, Body)
+        Finally
+            Environment.SetEnvironmentVariable("GATEWAY_URL", GatewayURL)
+        End Try
+    End Function
+
     Public Shared Sub UseGateway(ByVal SalesTaxGateway As String, ByVal SettingsFile As String, ByVal Settings As String)
         Dim TaxConfig As New AppConfig
         TaxConfig.SetSalesTaxGateway(SalesTaxGateway)
