@@ -198,9 +198,11 @@ Public Class AppConfig
         avatax = New IO.FileStream(strPath, IO.FileMode.Open)
 
         ' Rows are added to whatever the passed DataSet already holds; it is not cleared here.
-        AvaTaxDataSet.ReadXml(avatax)
-
-        avatax.Close()
+        Try
+            AvaTaxDataSet.ReadXml(avatax)
+        Finally
+            avatax.Close()
+        End Try
 
     End Sub
 
@@ -239,9 +241,11 @@ Public Class AppConfig
         Dim acuratetax As IO.FileStream
         acuratetax = New IO.FileStream(strPath, IO.FileMode.Open)
 
-        AcurateTaxDataSet.ReadXml(acuratetax)
-
-        acuratetax.Close()
+        Try
+            AcurateTaxDataSet.ReadXml(acuratetax)
+        Finally
+            acuratetax.Close()
+        End Try
 
     End Sub
 

@@ -481,17 +481,17 @@ Public Class handleClient
         PostalCode = DPGetResult(MessageStr, 7)
         Country = DPGetResult(MessageStr, 8)
 
-        strJSONBody = "{" + Chr(34) + "line1" + Chr(34) + ":" + Chr(34) + Address1 + Chr(34) + ","
+        strJSONBody = "{" + Chr(34) + "line1" + Chr(34) + ":" + Newtonsoft.Json.JsonConvert.ToString(Address1) + ","
 
-        strJSONBody = strJSONBody + Chr(34) + "line2" + Chr(34) + ":" + Chr(34) + Address2 + Chr(34) + ","
+        strJSONBody = strJSONBody + Chr(34) + "line2" + Chr(34) + ":" + Newtonsoft.Json.JsonConvert.ToString(Address2) + ","
 
-        strJSONBody = strJSONBody + Chr(34) + "city" + Chr(34) + ":" + Chr(34) + City + Chr(34) + ","
+        strJSONBody = strJSONBody + Chr(34) + "city" + Chr(34) + ":" + Newtonsoft.Json.JsonConvert.ToString(City) + ","
 
-        strJSONBody = strJSONBody + Chr(34) + "region" + Chr(34) + ":" + Chr(34) + State + Chr(34) + ","
+        strJSONBody = strJSONBody + Chr(34) + "region" + Chr(34) + ":" + Newtonsoft.Json.JsonConvert.ToString(State) + ","
 
-        strJSONBody = strJSONBody + Chr(34) + "country" + Chr(34) + ":" + Chr(34) + Country + Chr(34) + ","
+        strJSONBody = strJSONBody + Chr(34) + "country" + Chr(34) + ":" + Newtonsoft.Json.JsonConvert.ToString(Country) + ","
 
-        strJSONBody = strJSONBody + Chr(34) + "postalCode" + Chr(34) + ":" + Chr(34) + PostalCode + Chr(34) + "}"
+        strJSONBody = strJSONBody + Chr(34) + "postalCode" + Chr(34) + ":" + Newtonsoft.Json.JsonConvert.ToString(PostalCode) + "}"
 
         If LogStatus Then WriteLog(MessageStr, strJSONBody)
 
@@ -829,15 +829,15 @@ Public Class handleClient
 
         strJSONBody = strJSONBody + "<shipto>"
 
-        strJSONBody = strJSONBody + "<address_line1>" + ShipToLine1 + "</address_line1>"
+        strJSONBody = strJSONBody + "<address_line1>" + System.Security.SecurityElement.Escape(ShipToLine1) + "</address_line1>"
 
-        strJSONBody = strJSONBody + "<address_line2>" + ShipToLine2 + "</address_line2>"
+        strJSONBody = strJSONBody + "<address_line2>" + System.Security.SecurityElement.Escape(ShipToLine2) + "</address_line2>"
 
-        strJSONBody = strJSONBody + "<city>" + ShipToCity + "</city>"
+        strJSONBody = strJSONBody + "<city>" + System.Security.SecurityElement.Escape(ShipToCity) + "</city>"
 
-        strJSONBody = strJSONBody + "<state>" + ShipToState + "</state>"
+        strJSONBody = strJSONBody + "<state>" + System.Security.SecurityElement.Escape(ShipToState) + "</state>"
 
-        strJSONBody = strJSONBody + "<zip>" + ShipToZip + "</zip>"
+        strJSONBody = strJSONBody + "<zip>" + System.Security.SecurityElement.Escape(ShipToZip) + "</zip>"
 
         strJSONBody = strJSONBody + "<plus4></plus4>"
 
@@ -1105,15 +1105,15 @@ Public Class handleClient
 
         strJSONBody = strJSONBody + "<address>"
 
-        strJSONBody = strJSONBody + "<addressline1>" + Address1 + "</addressline1>"
+        strJSONBody = strJSONBody + "<addressline1>" + System.Security.SecurityElement.Escape(Address1) + "</addressline1>"
 
-        strJSONBody = strJSONBody + "<addressline2>" + Address2 + "</addressline2>"
+        strJSONBody = strJSONBody + "<addressline2>" + System.Security.SecurityElement.Escape(Address2) + "</addressline2>"
 
-        strJSONBody = strJSONBody + "<city>" + City + "</city>"
+        strJSONBody = strJSONBody + "<city>" + System.Security.SecurityElement.Escape(City) + "</city>"
 
-        strJSONBody = strJSONBody + "<state>" + State + "</state>"
+        strJSONBody = strJSONBody + "<state>" + System.Security.SecurityElement.Escape(State) + "</state>"
 
-        strJSONBody = strJSONBody + "<zipcode>" + PostalCode + "</zipcode>"
+        strJSONBody = strJSONBody + "<zipcode>" + System.Security.SecurityElement.Escape(PostalCode) + "</zipcode>"
 
         strJSONBody = strJSONBody + "</address></AddressRequest>"
 
@@ -1275,6 +1275,7 @@ Public Class handleClient
         respon = request.GetResponse()
         streamreader = New System.IO.StreamReader(respon.GetResponseStream())
         responseStrz = streamreader.ReadToEnd()
+        respon.Close()
 
         Return responseStrz
 
@@ -1294,6 +1295,7 @@ Public Class handleClient
         respon = request.GetResponse()
         streamreader = New System.IO.StreamReader(respon.GetResponseStream())
         responseStrz = streamreader.ReadToEnd()
+        respon.Close()
 
         Return responseStrz
 
