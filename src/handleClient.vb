@@ -341,6 +341,7 @@ Public Class handleClient
         End If
 
         MessageAmount = DPGetResult(MessageStr, 2)
+        If Len(MessageAmount) = 0 Then MessageAmount = "0"
 
         strJSONBody = strJSONBody + "]" + "," + Chr(34) + "discount" + Chr(34) + ":" + MessageAmount + "}"
 
@@ -412,6 +413,7 @@ Public Class handleClient
             End If
 
             ReplyTax = GetJSONResult(AvaTaxReplyStr, "totalTax")
+            If Len(ReplyTax) = 0 Then Throw New InvalidDataException(AvaTaxReplyStr)
 
             If TotalAmount < 0 Then
                 If Not Mid(ReplyTax, 1, 1) = "-" Then

@@ -18,6 +18,7 @@ Public Class AvaTaxTests
     ' Ships from FL (6%) to NY (4%).
     <Theory>
     <InlineData("19.99", "15.01", "5", "", "0~1.2")>
+    <InlineData("19.99", "15.01", "", "", "0~1.4")>
     <InlineData("-19.99", "-15.01", "0", "", "0~-1.4")>
     <InlineData("19.99", "15.01", "5", "STORE1", "0~1.8")>
     Public Sub SaleAnswersTheGatewaysTax(ByVal Amount1 As String, ByVal Amount2 As String, ByVal Discount As String, ByVal ReportingLocation As String, ByVal Expected As String)
@@ -32,6 +33,14 @@ Public Class AvaTaxTests
         Finally
             IO.File.Delete(ReportingLocationFile)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub SaleTheGatewayRefusesAnswersFailure()
+        Dim Session As New handleClient
+        Assert.Equal("0", GatewayFixture.Send(Session, "SHOP~HEADER~C1~PO1~1 Main St~~Tampa~FL~33601~US~2 Elm St~~Albany~NY~12207~US~SalesInvoice~Sale~INV1~~"))
+        Assert.Equal("0", GatewayFixture.Send(Session, "SHOP~LINE~1~19.99~P0000000~SKU1~Widget~Y~"))
+        Assert.Equal("-1~0.0", GatewayFixture.Send(Session, "SHOP~COMMIT~0~"))
     End Sub
 
     <Fact>
