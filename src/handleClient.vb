@@ -197,12 +197,12 @@ Public Class handleClient
 
         TaxConfig.GetAvaTaxDataSet(AvaTaxDataSet)
         For iLoop = 0 To AvaTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(CompanyCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(CompanyCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 SandboxFlag = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(3)
             End If
         Next
 
-        If StrComp(SandboxFlag, "Y", 1) = 0 Then SalesType = "SalesOrder"
+        If StrComp(SandboxFlag, "Y", vbTextCompare) = 0 Then SalesType = "SalesOrder"
 
         strJSONBody = "{" + Chr(34) + "companyCode" + Chr(34) + ":" + Chr(34) + CompanyCode + Chr(34) + "," + Chr(34) + "date" + Chr(34) + ":" + Chr(34) + OrderDateString + Chr(34) + ","
 
@@ -370,7 +370,7 @@ Public Class handleClient
         Password = ""
         TaxConfig.GetAvaTaxDataSet(AvaTaxDataSet)
         For ID = 0 To AvaTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AvaTaxDataSet.Tables(0).Rows(ID).Item(1)
                 Password = AvaTaxDataSet.Tables(0).Rows(ID).Item(2)
             End If
@@ -506,7 +506,7 @@ Public Class handleClient
         Password = ""
         TaxConfig.GetAvaTaxDataSet(AvaTaxDataSet)
         For iLoop = 0 To AvaTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(1)
                 Password = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
@@ -610,7 +610,7 @@ Public Class handleClient
         Password = ""
         TaxConfig.GetAvaTaxDataSet(AvaTaxDataSet)
         For iLoop = 0 To AvaTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(1)
                 Password = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
@@ -791,7 +791,7 @@ Public Class handleClient
 
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For iLoop = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(CompanyCode, AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(CompanyCode, AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 LicenseKey = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(1)
                 Checksum = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
@@ -799,7 +799,7 @@ Public Class handleClient
 
         If SandboxStatus Then SandboxFlag = "Y"
 
-        If StrComp(SandboxFlag, "Y", 1) = 0 Then SalesType = "SalesOrder"
+        If StrComp(SandboxFlag, "Y", vbTextCompare) = 0 Then SalesType = "SalesOrder"
 
         strJSONBody = "<?xml version=" + Chr(34) + "1.0" + Chr(34) + " encoding=" + Chr(34) + "UTF8" + Chr(34) + "?>"
 
@@ -996,7 +996,7 @@ Public Class handleClient
 
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For ID = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 LicenseKey = AcurateTaxDataSet.Tables(0).Rows(ID).Item(1)
                 Checksum = AcurateTaxDataSet.Tables(0).Rows(ID).Item(2)
             End If
@@ -1085,7 +1085,7 @@ Public Class handleClient
 
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For ID = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 LicenseKey = AcurateTaxDataSet.Tables(0).Rows(ID).Item(1)
                 Checksum = AcurateTaxDataSet.Tables(0).Rows(ID).Item(2)
             End If
@@ -1198,7 +1198,7 @@ Public Class handleClient
         Password = ""
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For iLoop = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, 1) = 0 Then
+            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(1)
                 Password = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
