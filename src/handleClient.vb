@@ -356,21 +356,21 @@ Public Class handleClient
 
         Dim RequestString As String
 
-        Dim RequestMessageCode As String
+        Dim CompanyCode As String
 
         Dim ReplyTax As String
         Dim ReplyStr As String
         Dim ID As Integer
 
-        RequestMessageCode = DPGetResult(MessageStr, 0)
-        RequestMessageCode = TrimField(RequestMessageCode)
+        CompanyCode = DPGetResult(MessageStr, 0)
+        CompanyCode = TrimField(CompanyCode)
 
         ' get the user auth info from the xml
         UserName = ""
         Password = ""
         TaxConfig.GetAvaTaxDataSet(AvaTaxDataSet)
         For ID = 0 To AvaTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
+            If StrComp(CompanyCode, AvaTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AvaTaxDataSet.Tables(0).Rows(ID).Item(1)
                 Password = AvaTaxDataSet.Tables(0).Rows(ID).Item(2)
             End If
@@ -465,7 +465,7 @@ Public Class handleClient
         Dim PostalCode As String
         Dim Country As String
 
-        Dim RequestMessageCode As String
+        Dim CompanyCode As String
         Dim iLoop As Integer
 
         Dim ServerURL As String
@@ -498,15 +498,15 @@ Public Class handleClient
         If LogStatus Then WriteLog(MessageStr, strJSONBody)
 
 
-        RequestMessageCode = DPGetResult(MessageStr, 0)
-        RequestMessageCode = TrimField(RequestMessageCode)
+        CompanyCode = DPGetResult(MessageStr, 0)
+        CompanyCode = TrimField(CompanyCode)
 
         ' get the user auth info from the xml
         UserName = ""
         Password = ""
         TaxConfig.GetAvaTaxDataSet(AvaTaxDataSet)
         For iLoop = 0 To AvaTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
+            If StrComp(CompanyCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(1)
                 Password = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
@@ -583,7 +583,7 @@ Public Class handleClient
     Public Function AvaTaxPing(ByVal MessageStr As String, ByVal LogStatus As Boolean, ByVal SandboxStatus As Boolean) As String
 
         Dim TaxConfig As New AppConfig
-        Dim RequestMessageCode As String
+        Dim CompanyCode As String
         Dim iLoop As Integer
         Dim UserName As String
         Dim Password As String
@@ -602,15 +602,15 @@ Public Class handleClient
         Dim AvaTaxReplyStr As String
         Dim ReplyStatus As String
 
-        RequestMessageCode = DPGetResult(MessageStr, 0)
-        RequestMessageCode = TrimField(RequestMessageCode)
+        CompanyCode = DPGetResult(MessageStr, 0)
+        CompanyCode = TrimField(CompanyCode)
 
         ' get the user auth info from the xml
         UserName = ""
         Password = ""
         TaxConfig.GetAvaTaxDataSet(AvaTaxDataSet)
         For iLoop = 0 To AvaTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
+            If StrComp(CompanyCode, AvaTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(1)
                 Password = AvaTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
@@ -988,15 +988,15 @@ Public Class handleClient
         Dim ReplyTax As String
         Dim ReplyStr As String
         Dim ID As Integer
-        Dim RequestMessageCode As String
+        Dim CompanyCode As String
 
 
-        RequestMessageCode = DPGetResult(MessageStr, 0)
-        RequestMessageCode = TrimField(RequestMessageCode)
+        CompanyCode = DPGetResult(MessageStr, 0)
+        CompanyCode = TrimField(CompanyCode)
 
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For ID = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
+            If StrComp(CompanyCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 LicenseKey = AcurateTaxDataSet.Tables(0).Rows(ID).Item(1)
                 Checksum = AcurateTaxDataSet.Tables(0).Rows(ID).Item(2)
             End If
@@ -1073,19 +1073,19 @@ Public Class handleClient
         PostalCode = DPGetResult(MessageStr, 7)
         Country = DPGetResult(MessageStr, 8)
 
-        Dim RequestMessageCode As String
+        Dim CompanyCode As String
         Dim UserName As String
         Dim Password As String
         Dim LicenseKey As String = ""
         Dim Checksum As String = ""
         Dim ID As Integer
 
-        RequestMessageCode = DPGetResult(MessageStr, 0)
-        RequestMessageCode = TrimField(RequestMessageCode)
+        CompanyCode = DPGetResult(MessageStr, 0)
+        CompanyCode = TrimField(CompanyCode)
 
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For ID = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
+            If StrComp(CompanyCode, AcurateTaxDataSet.Tables(0).Rows(ID).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 LicenseKey = AcurateTaxDataSet.Tables(0).Rows(ID).Item(1)
                 Checksum = AcurateTaxDataSet.Tables(0).Rows(ID).Item(2)
             End If
@@ -1180,7 +1180,7 @@ Public Class handleClient
     Public Function AcurateTaxPing(ByVal MessageStr As String, ByVal LogStatus As Boolean, ByVal SandboxStatus As Boolean) As String
 
         Dim TaxConfig As New AppConfig
-        Dim RequestMessageCode As String
+        Dim CompanyCode As String
         Dim iLoop As Integer
         Dim UserName As String
         Dim Password As String
@@ -1191,14 +1191,14 @@ Public Class handleClient
 
         Dim ws As Object
 
-        RequestMessageCode = DPGetResult(MessageStr, 0)
-        RequestMessageCode = TrimField(RequestMessageCode)
+        CompanyCode = DPGetResult(MessageStr, 0)
+        CompanyCode = TrimField(CompanyCode)
 
         UserName = ""
         Password = ""
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For iLoop = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
-            If StrComp(RequestMessageCode, AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
+            If StrComp(CompanyCode, AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
                 UserName = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(1)
                 Password = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
