@@ -1182,8 +1182,8 @@ Public Class handleClient
         Dim TaxConfig As New AppConfig
         Dim CompanyCode As String
         Dim iLoop As Integer
-        Dim UserName As String
-        Dim Password As String
+        Dim LicenseKey As String
+        Dim Checksum As String
         Dim ReplyStr As String
         Dim ServerURL As String
         Dim StatusCode As String
@@ -1194,13 +1194,13 @@ Public Class handleClient
         CompanyCode = DPGetResult(MessageStr, 0)
         CompanyCode = TrimField(CompanyCode)
 
-        UserName = ""
-        Password = ""
+        LicenseKey = ""
+        Checksum = ""
         TaxConfig.GetAcurateTaxDataSet(AcurateTaxDataSet)
         For iLoop = 0 To AcurateTaxDataSet.Tables(0).Rows.Count - 1
             If StrComp(CompanyCode, AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(0).TrimEnd, vbTextCompare) = 0 Then
-                UserName = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(1)
-                Password = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(2)
+                LicenseKey = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(1)
+                Checksum = AcurateTaxDataSet.Tables(0).Rows(iLoop).Item(2)
             End If
         Next
 
@@ -1217,8 +1217,8 @@ Public Class handleClient
             Dim AcurateTaxReplyStr As String
             strJSONBody = "<?xml version=" + Chr(34) + "1.0" + Chr(34) + " encoding=" + Chr(34) + "utf-8" + Chr(34) + "?>"
             strJSONBody = strJSONBody + "<AddressRequest><auth>"
-            strJSONBody = strJSONBody + "<licensekey>" + UserName + "</licensekey>"
-            strJSONBody = strJSONBody + "<checksum>" + Password + "</checksum>"
+            strJSONBody = strJSONBody + "<licensekey>" + LicenseKey + "</licensekey>"
+            strJSONBody = strJSONBody + "<checksum>" + Checksum + "</checksum>"
             strJSONBody = strJSONBody + "</auth>"
             strJSONBody = strJSONBody + "<address>"
             strJSONBody = strJSONBody + "<addressline1>" + "100 Example Street" + "</addressline1>"
