@@ -93,7 +93,6 @@ Public Class handleClient
         Dim SalesType As String
         Dim OrderNo As String
         Dim Description As String
-        Dim TaxCode As String
         Dim EntityUseCode As String
         Dim OrderDateString As String
 
@@ -125,7 +124,7 @@ Public Class handleClient
         SalesType = DPGetResult(MessageStr, 16)
         Description = DPGetResult(MessageStr, 17)
         Description = Description.Replace(Chr(34), "")
-        TaxCode = DPGetResult(MessageStr, 18)
+        OrderNo = DPGetResult(MessageStr, 18)
         EntityUseCode = DPGetResult(MessageStr, 19)
         OrderDateString = DPGetResult(MessageStr, 20)
 
@@ -252,7 +251,7 @@ Public Class handleClient
 
         strJSONBody = strJSONBody + Chr(34) + "description" + Chr(34) + ":" + Chr(34) + Description + Chr(34) + ","
 
-        strJSONBody = strJSONBody + Chr(34) + "code" + Chr(34) + ":" + Chr(34) + TaxCode + Chr(34) + ","
+        strJSONBody = strJSONBody + Chr(34) + "code" + Chr(34) + ":" + Chr(34) + OrderNo + Chr(34) + ","
 
         strJSONBody = strJSONBody + Chr(34) + "lines" + Chr(34) + ":" + "["
 
@@ -682,7 +681,6 @@ Public Class handleClient
         Dim SalesType As String
         Dim OrderNo As String
         Dim Description As String
-        Dim TaxCode As String
         Dim EntityUseCode As String
         Dim OrderDateString As String
 
@@ -714,7 +712,7 @@ Public Class handleClient
         SalesType = DPGetResult(MessageStr, 16)
         Description = DPGetResult(MessageStr, 17)
         Description = Description.Replace(Chr(34), "")
-        TaxCode = DPGetResult(MessageStr, 18)
+        OrderNo = DPGetResult(MessageStr, 18)
         EntityUseCode = DPGetResult(MessageStr, 19)
         OrderDateString = DPGetResult(MessageStr, 20)
 
@@ -823,7 +821,7 @@ Public Class handleClient
 
         strJSONBody = strJSONBody + "<order>"
 
-        strJSONBody = strJSONBody + "<ordernum>" + TaxCode + "</ordernum>"
+        strJSONBody = strJSONBody + "<ordernum>" + OrderNo + "</ordernum>"
 
         strJSONBody = strJSONBody + "<create_date>" + OrderDateString + "</create_date>"
 
