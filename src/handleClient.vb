@@ -24,7 +24,6 @@ Public Class handleClient
         Dim SalesTaxGateway As String = TaxConfig.GetSalesTaxGateway()
 
         Dim ReplyStr As String = ""
-        Dim FinalReplyStr As String = ""
         Dim ReplyLength As String
 
         Dim MessageCode As String
@@ -65,9 +64,8 @@ Public Class handleClient
 
         ReplyLength = ReplyStr.Length.ToString("D4")
         ReplyStr = "1" + ReplyLength + ReplyStr
-        FinalReplyStr = ReplyStr
 
-        Return FinalReplyStr
+        Return ReplyStr
 
     End Function
     Public Function AvaTaxBuildHeader(ByVal MessageStr As String, ByVal LogStatus As Boolean, ByVal SandboxStatus As Boolean) As String
@@ -295,7 +293,7 @@ Public Class handleClient
         Try
             ItemAmount = CDbl(MessageAmount)
         Catch ex As System.InvalidCastException
-            ItemAmount = CDbl(0.0)
+            ItemAmount = 0.0
         End Try
 
         TotalAmount += ItemAmount
@@ -889,7 +887,7 @@ Public Class handleClient
         Try
             ItemAmount = CDbl(MessageAmount)
         Catch ex As System.InvalidCastException
-            ItemAmount = CDbl(0.0)
+            ItemAmount = 0.0
         End Try
 
         If CDbl(ItemAmount) <> 0.0 Then
@@ -949,7 +947,7 @@ Public Class handleClient
         strJSONBody = strJSONBody + "<basketCharges>"
         If Len(MessageAmount) > 0 Then
             If CDbl(MessageAmount) <> 0.0 Then
-                MessageAmount = CDbl(MessageAmount) * CDbl(-1)
+                MessageAmount = CDbl(MessageAmount) * -1
                 TotalAmount = TotalAmount + CDbl(MessageAmount)
                 strJSONBody = strJSONBody + "<charge>"
                 strJSONBody = strJSONBody + "<name>Discount</name>"
