@@ -109,37 +109,23 @@ Public Class AppConfig
     ''' </summary>
     Private Function GetConfigFilePath() As String
 
-        Dim path As String
-
-        path = System.AppDomain.CurrentDomain.BaseDirectory & "JaltaTor.ini"
-
-        Return path
+        Return System.AppDomain.CurrentDomain.BaseDirectory & "JaltaTor.ini"
 
     End Function
     Private Function GetAvaTaxConfigFilePath() As String
 
-        Dim path As String
-
-        path = System.AppDomain.CurrentDomain.BaseDirectory & "AvaTaxSettings.xml"
-
-        Return path
+        Return System.AppDomain.CurrentDomain.BaseDirectory & "AvaTaxSettings.xml"
 
     End Function
 
     Private Function GetAcurateTaxConfigFilePath() As String
 
-        Dim path As String
-
-        path = System.AppDomain.CurrentDomain.BaseDirectory & "AccurateTaxSettings.xml"
-
-        Return path
+        Return System.AppDomain.CurrentDomain.BaseDirectory & "AccurateTaxSettings.xml"
 
     End Function
 
     Public Function GetSalesTaxGateway() As String
-        Dim sSalesTaxGateway As String
-        sSalesTaxGateway = Me.SalesTaxGateway
-        Return (sSalesTaxGateway)
+        Return Me.SalesTaxGateway
     End Function
 
     Public Sub SetSalesTaxGateway(NewSalesTaxGateway As String)
@@ -148,9 +134,7 @@ Public Class AppConfig
     End Sub
 
     Public Function GetPortnumber() As String
-        Dim sPortnumber As String
-        sPortnumber = Me.Portnumber
-        Return (sPortnumber)
+        Return Me.Portnumber
     End Function
 
     Public Sub SetPortnumber(NewPortnumber As String)
