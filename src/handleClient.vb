@@ -1255,12 +1255,12 @@ Public Class handleClient
 
         Dim request As System.Net.HttpWebRequest
         Dim respon As System.Net.HttpWebResponse
-        Dim codigos As New System.Text.UTF8Encoding
-        Dim data As Byte() = codigos.GetBytes(RequestStr)
+        Dim encoding As New System.Text.UTF8Encoding
+        Dim data As Byte() = encoding.GetBytes(RequestStr)
         Dim stream As System.IO.Stream
         Dim streamreader As System.IO.StreamReader
         Dim m_encoding As System.Text.UTF8Encoding
-        Dim responseStrz As String
+        Dim responseStr As String
 
         request = System.Net.WebRequest.Create(URL)
         request.Method = "POST"
@@ -1272,19 +1272,19 @@ Public Class handleClient
         stream.Close()
         respon = request.GetResponse()
         streamreader = New System.IO.StreamReader(respon.GetResponseStream())
-        responseStrz = streamreader.ReadToEnd()
+        responseStr = streamreader.ReadToEnd()
         respon.Close()
 
-        Return responseStrz
+        Return responseStr
 
     End Function
     Public Function SendJSONGet(ByVal URL As String) As String
 
         Dim request As System.Net.HttpWebRequest
         Dim respon As System.Net.HttpWebResponse
-        Dim codigos As New System.Text.UTF8Encoding
+        Dim encoding As New System.Text.UTF8Encoding
         Dim streamreader As System.IO.StreamReader
-        Dim responseStrz As String
+        Dim responseStr As String
 
         request = System.Net.WebRequest.Create(URL)
         request.Method = "GET"
@@ -1292,10 +1292,10 @@ Public Class handleClient
         request.ContentType = "application/json"
         respon = request.GetResponse()
         streamreader = New System.IO.StreamReader(respon.GetResponseStream())
-        responseStrz = streamreader.ReadToEnd()
+        responseStr = streamreader.ReadToEnd()
         respon.Close()
 
-        Return responseStrz
+        Return responseStr
 
     End Function
     Public Function GetJSONResult(ByVal ResultStr As String, ByVal ResultField As String) As String
